@@ -17,7 +17,7 @@ Public Class FrmpApp
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         ' Button1 is never re-enabled, so the update runs at most once per launch. Button2 is
-        ' enabled again on script failure, completion or timeout.
+        ' enabled again on any error, completion or timeout.
         Button1.Enabled = False
         Button2.Enabled = False
         ProgressBar1.Value = 10
@@ -28,6 +28,8 @@ Public Class FrmpApp
 
             Call RessourcesPostales()
 
+        Else
+            Button2.Enabled = True
         End If
 
     End Sub
@@ -62,10 +64,10 @@ Public Class FrmpApp
                 result = True
             End If
 
-            myCommand.Connection.Close()
-
         Catch ex As Exception
             TextBox1.Text = "ERREUR " & vbNewLine & ex.Message & vbNewLine & "Contacter le SAV."
+        Finally
+            myCommand.Connection.Close()
         End Try
 
         Return result
@@ -99,10 +101,10 @@ Public Class FrmpApp
                 result = True
             End If
 
-            myCommand.Connection.Close()
-
         Catch ex As Exception
             TextBox1.Text = "ERREUR " & vbNewLine & ex.Message & vbNewLine & "Contacter le SAV."
+        Finally
+            myCommand.Connection.Close()
         End Try
 
         Return result
@@ -131,6 +133,7 @@ Public Class FrmpApp
 
             ' This is used as CommandTimeout, in seconds, so the default of 3600 is one hour.
             timeoutSQL = Convert.ToInt32(myParams.GetValue("TimeOut_SQL", "3600"))
+            myParams.Close()
 
         Catch ex As Exception
             TextBox1.Text = "ERREUR " & vbNewLine & ex.Message & vbNewLine & "Contacter le SAV."
@@ -173,13 +176,13 @@ Public Class FrmpApp
             Dim count As Integer = mybdata.Length
             ' The package is written before the restart so that it is already in the import folder
             ' when the service starts again.
-            Dim mystream As FileStream = File.OpenWrite(dirImportReferentiel & "\ressourcesWT_D.zip")
-            Dim i As Long
+            Using mystream As FileStream = File.Create(dirImportReferentiel & "\ressourcesWT_D.zip")
+                Dim i As Long
 
-            For i = 0 To count - 1
-                mystream.WriteByte(mybdata(i))
-            Next
-            mystream.Close()
+                For i = 0 To count - 1
+                    mystream.WriteByte(mybdata(i))
+                Next
+            End Using
 
             ProgressBar1.Value += 10
             Application.DoEvents()
@@ -188,8 +191,8 @@ Public Class FrmpApp
 
             mysc.Refresh()
 
-            ' Stop is sent only to a running service. WaitForStatus has no timeout, so the form
-            ' stays blocked until the service reaches each state.
+            ' Stop is sent only to a running service. Each wait gives up after attenteMax
+            ' milliseconds with a TimeoutException.
             If mysc.Status = ServiceControllerStatus.Running Then
                 mysc.Stop()
             End If
@@ -198,7 +201,7 @@ Public Class FrmpApp
             Application.DoEvents()
 
             mysc.Refresh()
-            mysc.WaitForStatus(ServiceControllerStatus.Stopped)
+            mysc.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromMilliseconds(attenteMax))
 
             ProgressBar1.Value += 10
             Application.DoEvents()
@@ -206,7 +209,7 @@ Public Class FrmpApp
             mysc.Start()
 
             mysc.Refresh()
-            mysc.WaitForStatus(ServiceControllerStatus.Running)
+            mysc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromMilliseconds(attenteMax))
 
             ProgressBar1.Value += 10
             Application.DoEvents()
@@ -218,6 +221,7 @@ Public Class FrmpApp
 
         Catch ex As Exception
             TextBox1.Text = "ERREUR " & vbNewLine & ex.Message & vbNewLine & "Contacter le SAV."
+            Button2.Enabled = True
 
         End Try
 

@@ -46,9 +46,13 @@ Namespace Global.System.ServiceProcess
             Registration().DeleteValue("ProcessId", False)
         End Sub
 
-        Public Sub WaitForStatus(ByVal desiredStatus As ServiceControllerStatus)
+        Public Sub WaitForStatus(ByVal desiredStatus As ServiceControllerStatus, ByVal timeout As TimeSpan)
+            Dim deadline As DateTime = DateTime.Now + timeout
             Refresh()
             While Status <> desiredStatus
+                If DateTime.Now >= deadline Then
+                    Throw New TimeoutException("Service " & serviceName & " did not reach the status " & desiredStatus.ToString() & " in time.")
+                End If
                 Threading.Thread.Sleep(250)
                 Refresh()
             End While
